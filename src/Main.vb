@@ -464,7 +464,7 @@ Public Class Main
             End If
         End If
 
-        Dim iPosit As Integer = sPath.LastIndexOf("\")
+        Dim iPosit As Integer = sPath.LastIndexOf(Path.DirectorySeparatorChar)
         sPath = sPath.Substring(iPosit + 1)
 
         iWith365 = 0
