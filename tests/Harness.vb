@@ -85,6 +85,16 @@ Public Module Harness
             End While
         End Using
     End Sub
+    ' the copy named for product 12 ("etax" rule), started from a setup folder, installs into sDir as the remembered folder
+    Public Sub InstallAsProduct12(ByVal sDir As String)
+        Serve("dl2.example/WebView2WinForms.dll", "winforms")
+        Serve("dl2.example/WebView2Core.dll", "core")
+        Serve("dl2.example/System.Data.SqlClient.dll", "sqlclient")
+        Serve("dl2.example/TaxBrowser.exe", ProductBytes)
+        Serve("dl1.example/Ver12.txt", "2.0")
+        SaveQFSettings("TaxBrowser", sDir & "\Sys\TaxBrowser.exe", 2)
+        RunCopy(NewFolder("Setup"), "eTax365税局专用浏览器.exe", bPress:=True)
+    End Sub
 End Module
 
 ' The real Main form in this process, shown as the program shows it; its message boxes and folder dialog are answered.
