@@ -112,7 +112,7 @@ Public Class MainDriver
         PumpUntil(Function() Form.IsDisposed OrElse Form.TextBoxPath.Text <> "")
     End Sub
 
-    Public Sub PumpUntil(ByVal done As Func(Of Boolean))
+    Private Sub PumpUntil(ByVal done As Func(Of Boolean))
         Dim deadline As Date = Now.AddSeconds(30)
         While Not done()
             If Now > deadline Then Throw New TimeoutException

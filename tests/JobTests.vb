@@ -65,10 +65,10 @@ Public Class JobTests
         WaitForRun(sDir & "\Sys\EasyTax.exe")
         Dim newExe As Byte() = ProductBytes.Concat({CByte(1)}).ToArray()
         Serve("dl2.example/EasyTax.exe", newExe)
-        File.WriteAllText(Unix(sDir & "\db\EasyTax.bak"), "stale")
+        File.WriteAllText(sDir & "\db\EasyTax.bak", "stale")
         Install(sDir)
-        Assert.Equal(newExe, File.ReadAllBytes(Unix(sDir & "\Sys\EasyTax.exe")))
-        Assert.False(File.Exists(Unix(sDir & "\db\EasyTax.bak")))
+        Assert.Equal(newExe, File.ReadAllBytes(sDir & "\Sys\EasyTax.exe"))
+        Assert.False(File.Exists(sDir & "\db\EasyTax.bak"))
     End Sub
 
     ' a copy named for product 17 ("QuickHR" StartsWith rule) in that product's installed folder, Ver17.txt 5 days old
