@@ -13,6 +13,7 @@ Public Module Harness
     Public ReadOnly ProductBytes As Byte() = File.ReadAllBytes(Path.Combine(sBin, "ProductStub.exe"))
     Public ReadOnly sSqlCeFiles As String() = {"sqlceca40", "sqlcecompact40", "sqlceer40EN", "sqlceme40", "sqlceqp40", "sqlcese40", "System.Data.SqlServerCe"}
     Private ReadOnly sHosts As String = Path.Combine(sHome, "hosts")
+    ' the hosts' stand-in, started with this module on the config's HostsPort
     Private ReadOnly hostsListener As Net.HttpListener = VersionMgtStubs.HostsServer.Start(CInt(ConfigurationManager.AppSettings("HostsPort")), sHosts)
 
     Public Function HostFile(ByVal sUrlPath As String) As String
