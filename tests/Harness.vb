@@ -29,8 +29,8 @@ Public Module Harness
         End If
     End Sub
 
-    ' what the default product's install fetches, with sExe as <type>.exe
-    Public Sub ServeDefaultProduct(ByVal sExe As Byte())
+    ' what the default product's install fetches
+    Public Sub ServeDefaultProduct()
         Serve("dl5.example/s2ndPY.qdb", "qdb")
         Serve("dl2.example/System.Data.SqlClient.dll", "sqlclient")
         Serve("dl1.example/EasyTax0.exe", ProductBytes)
@@ -39,7 +39,7 @@ Public Module Harness
         For Each sDll As String In sSqlCeFiles
             Serve("dl4.example/SQLCE4.0/" & sDll & ".dll", sDll)
         Next
-        Serve("dl2.example/EasyTax.exe", sExe)
+        Serve("dl2.example/EasyTax.exe", ProductBytes)
     End Sub
 
     Public Function NewFolder(ByVal sName As String) As String
@@ -86,6 +86,7 @@ Public Module Harness
             End While
         End Using
     End Sub
+
     ' the copy named for product 12 ("etax" rule), started from a setup folder, installs into sDir as the remembered folder
     Public Sub InstallAsProduct12(ByVal sDir As String)
         Serve("dl2.example/WebView2WinForms.dll", "winforms")

@@ -43,7 +43,7 @@ Public Class JobTests
     <Fact>
     Public Sub InstallDefaultProduct()
         Dim sDir As String = NewFolder("Apps") & "\EasyTax"
-        ServeDefaultProduct(ProductBytes)
+        ServeDefaultProduct()
         File.Delete(sShortcut)
         Assert.Equal({"恭喜，已经顺利下载软件包，您可以开始使用了！"}, Install(sDir))
         sDir = Unix(sDir)
@@ -60,7 +60,7 @@ Public Class JobTests
     <Fact>
     Public Sub UpgradeOverInstall()
         Dim sDir As String = NewFolder("Apps") & "\EasyTax"
-        ServeDefaultProduct(ProductBytes)
+        ServeDefaultProduct()
         Install(sDir)
         WaitForRun(sDir & "\Sys\EasyTax.exe")
         Dim newExe As Byte() = ProductBytes.Concat({CByte(1)}).ToArray()

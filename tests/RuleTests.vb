@@ -6,7 +6,7 @@ Public Class RuleTests
     <Fact>
     Public Sub InstallStopsOnEmptyFolderAndOnMissingFile()
         Dim sDir As String = NewFolder("Apps") & "\EasyTax"
-        ServeDefaultProduct(ProductBytes)
+        ServeDefaultProduct()
         File.Delete(HostFile("dl2.example/System.Data.SqlClient.dll"))
         Using d As New MainDriver
             d.Form.TextBoxPath.Text = ""
