@@ -703,6 +703,7 @@ Public Class Main
 
 
         Dim i2 As Integer = sPath.LastIndexOf("\")
+        If i2 < 0 Then i2 = sPath.Length
         Dim [sTop] As String = sPath.Substring(0, i2)
         Dim i1 As Short = 0
 
@@ -1173,6 +1174,7 @@ Public Class Main
         End If
 
         Dim i2 As Integer = sPath365.LastIndexOf("\")
+        If i2 < 0 Then i2 = sPath365.Length
         Dim [sTop] As String = sPath365.Substring(0, i2)
         Dim i1 As Short = 0
 
@@ -1368,6 +1370,7 @@ Public Class Main
         End If
 
         Dim i2 As Integer = sPath365.LastIndexOf("\")
+        If i2 < 0 Then i2 = sPath365.Length
         Dim [sTop] As String = sPath365.Substring(0, i2)
         Dim i1 As Short = 0
 

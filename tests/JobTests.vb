@@ -40,9 +40,12 @@ Public Class JobTests
         End Using
     End Function
 
-    <Fact>
-    Public Sub InstallDefaultProduct()
-        Dim sDir As String = NewFolder("Apps") & "\EasyTax"
+    ' a folder with no backslash left in it, as a bare drive root leaves one, is taken too
+    <Theory>
+    <InlineData("\EasyTax")>
+    <InlineData("/EasyTax")>
+    Public Sub InstallDefaultProduct(ByVal sSub As String)
+        Dim sDir As String = NewFolder("Apps") & sSub
         ServeDefaultProduct()
         File.Delete(sShortcut)
         Assert.Equal({"恭喜，已经顺利下载软件包，您可以开始使用了！"}, Install(sDir))
@@ -92,9 +95,12 @@ Public Class JobTests
         Assert.Equal(If(bFetch, sHostVer, "2.0"), File.ReadAllText(sDir & "/db/Ver17.txt"))
     End Sub
 
-    <Fact>
-    Public Sub InstallProduct12()
-        Dim sDir As String = NewFolder("Apps") & "\eTax365"
+    ' a folder with no backslash in it is taken too
+    <Theory>
+    <InlineData("\eTax365")>
+    <InlineData("/eTax365")>
+    Public Sub InstallProduct12(ByVal sSub As String)
+        Dim sDir As String = NewFolder("Apps") & sSub
         InstallAsProduct12(sDir)
         sDir = Unix(sDir)
         Assert.Equal("winforms", File.ReadAllText(sDir & "/Sys/Microsoft.Web.WebView2.WinForms.dll"))
