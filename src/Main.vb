@@ -1337,10 +1337,13 @@ Public Class Main
             Application.DoEvents()
 
             sTarget = sPath4DB & "\Ver" & iProductType.ToString & ".txt"
-            If Not My.Computer.FileSystem.FileExists(sTarget) Then
-                My.Computer.Network.DownloadFile("https://dl1.example/Ver" & iProductType.ToString & ".txt", sTarget)
+            Try
+                If Not My.Computer.FileSystem.FileExists(sTarget) Then
+                    My.Computer.Network.DownloadFile("https://dl1.example/Ver" & iProductType.ToString & ".txt", sTarget)
 
-            End If
+                End If
+            Catch ex As Exception
+            End Try
 
         Else
             Return i1

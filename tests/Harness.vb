@@ -88,12 +88,12 @@ Public Module Harness
     End Sub
 
     ' the copy named for product 12 ("etax" rule), started from a setup folder, installs into sDir as the remembered folder
-    Public Sub InstallAsProduct12(ByVal sDir As String)
+    Public Sub InstallAsProduct12(ByVal sDir As String, Optional ByVal bServeVer As Boolean = True)
         Serve("dl2.example/WebView2WinForms.dll", "winforms")
         Serve("dl2.example/WebView2Core.dll", "core")
         Serve("dl2.example/System.Data.SqlClient.dll", "sqlclient")
         Serve("dl2.example/TaxBrowser.exe", ProductBytes)
-        Serve("dl1.example/Ver12.txt", "2.0")
+        If bServeVer Then Serve("dl1.example/Ver12.txt", "2.0") Else File.Delete(HostFile("dl1.example/Ver12.txt"))
         SaveQFSettings("TaxBrowser", sDir & "\Sys\TaxBrowser.exe", 2)
         RunCopy(NewFolder("Setup"), "eTax365税局专用浏览器.exe", bPress:=True)
     End Sub

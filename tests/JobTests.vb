@@ -95,14 +95,16 @@ Public Class JobTests
         Assert.Equal(If(bFetch, sHostVer, "2.0"), File.ReadAllText(sDir & "/db/Ver17.txt"))
     End Sub
 
-    ' a folder with no backslash in it is taken too
+    ' a folder with no backslash in it is taken too; the version file is fetched when the hosts have it, and the install ends without it
     <Theory>
-    <InlineData("\eTax365")>
-    <InlineData("/eTax365")>
-    Public Sub InstallProduct12(ByVal sSub As String)
+    <InlineData("\eTax365", True)>
+    <InlineData("/eTax365", True)>
+    <InlineData("\eTax365", False)>
+    Public Sub InstallProduct12(ByVal sSub As String, ByVal bVer As Boolean)
         Dim sDir As String = NewFolder("Apps") & sSub
-        InstallAsProduct12(sDir)
+        InstallAsProduct12(sDir, bVer)
         sDir = Unix(sDir)
+        Assert.Equal(bVer, File.Exists(sDir & "/Sys/locales/Ver12.txt"))
         Assert.Equal("winforms", File.ReadAllText(sDir & "/Sys/Microsoft.Web.WebView2.WinForms.dll"))
         Assert.Equal("core", File.ReadAllText(sDir & "/Sys/Microsoft.Web.WebView2.Core.dll"))
         Assert.Equal("sqlclient", File.ReadAllText(sDir & "/Sys/System.Data.SqlClient.dll"))
