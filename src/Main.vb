@@ -1777,10 +1777,11 @@ exit_Proc:
             Dim request2 As HttpWebRequest = WebRequest.Create(myUri)
             request2.AddRange(iFile)
 
-            Dim response2 As HttpWebResponse = request2.GetResponse
+            Dim response2 As HttpWebResponse = Nothing
 
             stream.Seek(iFile, SeekOrigin.Current)
             Try
+                response2 = request2.GetResponse
                 size = response2.GetResponseStream().Read(btArr, 0, 2560)
 
                 While size > 0
@@ -1806,6 +1807,7 @@ exit_Proc:
 
             Catch
                 stream.Close()
+                If response2 IsNot Nothing Then response2.Close()
                 iFlag = -1
 
             End Try
@@ -1813,8 +1815,9 @@ exit_Proc:
         Else
             stream = File.Create(fileNameX)
 
-            Dim request As HttpWebRequest = WebRequest.Create(myUri), response As HttpWebResponse = request.GetResponse
+            Dim request As HttpWebRequest = WebRequest.Create(myUri), response As HttpWebResponse = Nothing
             Try
+                response = request.GetResponse
                 size = response.GetResponseStream().Read(btArr, 0, 2560)
 
                 While size > 0
@@ -1840,6 +1843,7 @@ exit_Proc:
 
             Catch
                 stream.Close()
+                If response IsNot Nothing Then response.Close()
                 iFlag = -1
 
             End Try
