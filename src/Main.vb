@@ -924,7 +924,10 @@ Public Class Main
 
                 End Try
 
-                If i3 = 0 Then Exit Sub
+                If i3 = 0 Then
+                    Button1.Enabled = True
+                    Exit Sub
+                End If
 
             End If
 
