@@ -1754,7 +1754,7 @@ exit_Proc:
 
         Dim fileNameX As String = fileName & "0"
 
-        Dim stream As FileStream, btArr() As Byte = New [Byte](2560) {}
+        Dim stream As FileStream, btArr() As Byte = New Byte(2560) {}
         Dim size As Integer = 0
         Dim myUri As Uri = New Uri(sUrl)
 
