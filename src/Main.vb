@@ -1720,9 +1720,9 @@ Public Class Main
             sName = sAppName.Substring(0, iLen - 4)
         End If
 
-        Dim sLockFile As String = sDesk & "\" & sName & ".lnk"
+        Dim sShortcutFile As String = sDesk & "\" & sName & ".lnk"
 
-        If Not My.Computer.FileSystem.FileExists(sLockFile) Then
+        If Not My.Computer.FileSystem.FileExists(sShortcutFile) Then
 
             Dim oShell As Object = CreateObject("WScript.Shell")
 
@@ -1854,16 +1854,16 @@ exit_Proc:
         End If
 
         If iFlag > 0 Then
-            Dim shenji1 As Integer = 0
+            Dim nFileKB As Integer = 0
 
             Try
-                shenji1 = CInt(Math.Ceiling(My.Computer.FileSystem.GetFileInfo(fileNameX).Length / 1024))
+                nFileKB = CInt(Math.Ceiling(My.Computer.FileSystem.GetFileInfo(fileNameX).Length / 1024))
 
             Catch ex As Exception
 
             End Try
 
-            If shenji1 < nSize Then
+            If nFileKB < nSize Then
                 Return 0
             End If
 
