@@ -36,7 +36,6 @@ Public Class Main
         End If
 
         For i = 0 To nCount - 1
-            Dim sProcess As String = vProcessList(i).ProcessName
             iProcessID = vProcessList(i).Id
         Next
 
@@ -193,8 +192,6 @@ Public Class Main
         End If
 
         Dim sPath4Sys As String = ""
-
-        Dim sPathDef As String = ""
 
         If iTogether = 0 Then
 
@@ -1747,7 +1744,6 @@ exit_Proc:
 
         End If
 
-        Dim iLoop As Integer
         Dim iCount As Integer = 0
         Dim iPosit As Integer = 0
         Dim iLoops As Integer = (nSize / 2.5 / 24) + 2
